@@ -102,7 +102,7 @@ Public Class PlayoutRemoteSettings
                             .RememberedPassword = ReadSettingFromXml(elConnection, "password", "")
 
                             Select Case .MyriadPlayoutMode
-                                Case Settings.MyriadPlayoutModeEnum.SingleStation, Settings.MyriadPlayoutModeEnum.MultipleStations, Settings.MyriadPlayoutModeEnum.MultiSectionStation, Settings.MyriadPlayoutModeEnum.MultiSectionStations
+                                Case Settings.MyriadPlayoutModeEnum.SingleStation, Settings.MyriadPlayoutModeEnum.MultiStation, Settings.MyriadPlayoutModeEnum.SingleStationEngine, Settings.MyriadPlayoutModeEnum.MultiStationEngine
                                     If .ComputerAddress.IndexOf(":", StringComparison.InvariantCultureIgnoreCase) > 0 Then
                                         'fix upgrade issue :/
                                         .ComputerAddress = ParseLine(.ComputerAddress, 0, ":", 0, True, True)

@@ -132,7 +132,7 @@ Public Class RemoteSplitLogView
     Private Sub Me_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' Binding conversions such as dates and amounts then follow the current thread culture
         ' instead of the WPF default.
-        Language = XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
     End Sub
 
 #End Region

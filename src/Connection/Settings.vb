@@ -53,6 +53,8 @@ Public Class Settings
         Playout5ViaRES
         Playout4
         NetworkSE
+        Elevate
+        Scheduler
     End Enum
 
     Private _MyriadPlayoutMode As MyriadPlayoutModeEnum = MyriadPlayoutModeEnum.SingleStation

@@ -162,7 +162,7 @@ Public Class Myriad4ConnectionView
         End If
     End Sub
 
-    Private ReadOnly _UpdateInProgress As Threading.SemaphoreSlim = New Threading.SemaphoreSlim(1)
+    Private ReadOnly _UpdateInProgress As System.Threading.SemaphoreSlim = New System.Threading.SemaphoreSlim(1)
 
     ''' <summary>
     ''' Runs on a background thread. The semaphore lets only one update run at a time, so a slow
