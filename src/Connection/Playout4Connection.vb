@@ -139,8 +139,9 @@ Public Class Playout4Connection
             Select Case Me._RemoteConnection.ConnectionStatus
                 Case TCPConnection.StatusEnum.Connected : Return MyriadCore5.Connections.Responses.ConnectionStateEnum.[Connected]
                 Case TCPConnection.StatusEnum.Connecting : Return MyriadCore5.Connections.Responses.ConnectionStateEnum.Connecting
-                Case TCPConnection.StatusEnum.Disconnected : Return MyriadCore5.Connections.Responses.ConnectionStateEnum.Closed
-                ' Any status other than Connected or Connecting is shown as Closed.
+                Case TCPConnection.StatusEnum.Disconnected : Return MyriadCore5.Connections.Responses.ConnectionStateEnum.Disconnected
+                ' Disconnected stays Disconnected, so ConnectCommand and ToggleConnectCommand can
+                ' connect again. Any other status is shown as Closed.
                 Case Else : Return MyriadCore5.Connections.Responses.ConnectionStateEnum.Closed
             End Select
         End Get
