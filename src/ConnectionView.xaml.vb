@@ -100,6 +100,13 @@ Public Class ConnectionView
 
             FavouritesControl.TilePreferences = Me.RemoteConnection.FavouritesTilePreferences
 
+            ' Only the log view for the connection's kind shows: the legacy view for a Playout4
+            ' connection, the split view for a split station, and the QAE log otherwise.
+            Dim logView As UIElement = If(TypeOf value Is Playout4Connection, Myriad4RemoteViewControl, If(value.Settings.IsSplitStation, RemoteSplitLogViewControl, RemoteLogViewControl))
+            For Each view As UIElement In LogViewsGrid.Children
+                view.Visibility = If(view Is logView, Visibility.Visible, Visibility.Collapsed)
+            Next
+
             ' Only a Playout5 connection drives the dashboard, favourites and log views. A
             ' Playout4 connection goes to the legacy view instead.
             If TypeOf value Is Playout5Connection Then
