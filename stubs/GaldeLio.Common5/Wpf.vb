@@ -47,13 +47,10 @@ Namespace Global.GaldeLio.Common5
             Return dispatcher.InvokeAsync(action).Task
         End Function
 
+        ''' <summary>Nothing where WPF is not loaded (under Mono), without touching a WPF type there.</summary>
         Private Shared Function ApplicationDispatcher() As Dispatcher
-            Try
-                Return WpfApplicationDispatcher()
-            Catch ex As IO.FileNotFoundException
-                ' No WPF on this machine (Mono): there is no application dispatcher.
-                Return Nothing
-            End Try
+            If Not AppDomain.CurrentDomain.GetAssemblies().Any(Function(a) a.GetName().Name = "PresentationFramework") Then Return Nothing
+            Return WpfApplicationDispatcher()
         End Function
 
         <MethodImpl(MethodImplOptions.NoInlining)>

@@ -46,11 +46,9 @@ Namespace Global.GaldeLio.MyriadPlayoutCore5.Ui.Splits
     Public Class AdvertBreakViewModel
         Public Sub New(advertBreak As AdvertBreak, backColour As String)
             Me.AdvertBreak = advertBreak
-            Me.BackColour = backColour
         End Sub
 
         Public ReadOnly Property AdvertBreak As AdvertBreak
-        Public ReadOnly Property BackColour As String
         Public Property MediaPlayer As MediaPlayerBase
     End Class
 End Namespace

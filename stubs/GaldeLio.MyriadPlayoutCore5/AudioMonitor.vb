@@ -39,10 +39,8 @@ Namespace Global.GaldeLio.AudioMonitorCore5
 
     Public MustInherit Class AudioMonitorBase
         Protected Sub New(settings As AudioMonitorSettings)
-            Me.Settings = settings
         End Sub
 
-        Public ReadOnly Property Settings As AudioMonitorSettings
         Public ReadOnly Property IsRunning As Boolean
 
         Public Function StartupAsync() As Task(Of Boolean)

@@ -62,19 +62,14 @@ Namespace Global.GaldeLio.MyriadMediaEngineCore5
         End Property
     End Class
 
+    ''' <summary>A pending ramp; with no audio, only its reason and target volume matter.</summary>
     Public Class VolumeChange
         Public Sub New(reason As MediaPlayerState.VolumeChangeReasonEnum, startPosition As TimeSpan, duration As TimeSpan, fromVolume As Single, toVolume As Single)
             Me.Reason = reason
-            Me.StartPosition = startPosition
-            Me.Duration = duration
-            Me.FromVolume = fromVolume
             Me.ToVolume = toVolume
         End Sub
 
         Public ReadOnly Property Reason As MediaPlayerState.VolumeChangeReasonEnum
-        Public ReadOnly Property StartPosition As TimeSpan
-        Public ReadOnly Property Duration As TimeSpan
-        Public ReadOnly Property FromVolume As Single
         Public ReadOnly Property ToVolume As Single
     End Class
 

@@ -25,7 +25,6 @@ Namespace Global.GaldeLio.MyriadCore5.Connections.Responses
 
     Public Enum ConnectResultEnum
         success
-        failed
     End Enum
 
     Public Class ObjectResult(Of T)
@@ -83,7 +82,6 @@ Namespace Global.GaldeLio.MyriadPlayoutCore5.Connections.SignalR
         Class QaeCallbackParams
             Enum CallbackTypeEnum
                 modeChanged
-                itemsChanged
             End Enum
 
             Public Property CallbackType As CallbackTypeEnum
@@ -107,7 +105,6 @@ Namespace Global.GaldeLio.MyriadPlayoutCore5.Connections.SignalR
         End Class
 
         Public Sub New(applicationType As IPlayoutManager.ClientApplicationTypeEnum)
-            Me.ApplicationType = applicationType
         End Sub
 
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
@@ -124,7 +121,6 @@ Namespace Global.GaldeLio.MyriadPlayoutCore5.Connections.SignalR
         Public Event SplitPlayerBreakNotificationReceived(sender As PlayoutManagerClient, e As SplitBreakNotificationEventArgs)
 
 #Region "What the connection sets and asks"
-        Public ReadOnly Property ApplicationType As IPlayoutManager.ClientApplicationTypeEnum
         Public Property ClientConnectionType As ClientConnectionTypeEnum
         Public Property ConnectingViaRESProxy As Boolean
         Public Property EngineReference As String

@@ -165,17 +165,13 @@ Namespace Global.GaldeLio.MyriadPlayoutCore5
 
     Public Class DashboardViewModel
         Public Sub New(qae As RemoteQae)
-            Me.Qae = qae
         End Sub
 
-        Public ReadOnly Property Qae As RemoteQae
         Public Property MyriadItemTypeDetailsDictionary As ObservableDictionary(Of MyriadItemTypes, MyriadItemTypeDetailsClass)
         Public ReadOnly Property QaeItems As QaeItems
-        Public ReadOnly Property ItemCount As Integer
 
         Public Sub PopulateWithQaeItems(items As QaeItems, count As Integer)
             _QaeItems = items
-            _ItemCount = count
         End Sub
     End Class
 

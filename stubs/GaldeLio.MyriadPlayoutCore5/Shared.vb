@@ -10,7 +10,6 @@ Namespace Global.GaldeLio.MyriadMediaEngineCore5
         Public Enum PlayMediaSourceEnum
             Database
             iQube
-            File
         End Enum
 
         ''' <summary>The folder that holds a profile's local files, PlayoutRemoteSettings.xml among them.</summary>

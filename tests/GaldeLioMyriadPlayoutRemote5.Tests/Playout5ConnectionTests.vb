@@ -97,7 +97,6 @@ Public Class Playout5ConnectionTests
         items.QaeItems.Add(New QaeBaseItem)
         client.PushQaeItems(items)
         Assert.Same(items, connection.DashboardViewModel.QaeItems)
-        Assert.Equal(1, connection.DashboardViewModel.ItemCount)
     End Sub
 
     <Fact>
