@@ -19,12 +19,18 @@ Public Class Myriad4RemoteConnection
     Private Const PLAYERS_PREFIX As String = "PLAYERS,"
     Private Const QAEMODE_PREFIX As String = "QAEMODE "
 
-    Private WithEvents _Connection As New TCPConnection(DebugMode)
+    Private WithEvents _Connection As TCPConnection = NewLink()
 
-    Public Sub New()
-        _Connection.SpecialHandlingXMLPrefixes.Add(LOG_PREFIX)
-        _Connection.SpecialHandlingXMLPrefixes.Add(PLAYERS_PREFIX)
-    End Sub
+    ''' <summary>
+    ''' Each link gets a TCPConnection of its own: one that is still closing could otherwise act on
+    ''' the link that follows it.
+    ''' </summary>
+    Private Shared Function NewLink() As TCPConnection
+        Dim link As New TCPConnection(DebugMode)
+        link.SpecialHandlingXMLPrefixes.Add(LOG_PREFIX)
+        link.SpecialHandlingXMLPrefixes.Add(PLAYERS_PREFIX)
+        Return link
+    End Function
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Public Event ConnectionStatusChanged(sender As Myriad4RemoteConnection, e As EventArgs)
@@ -79,6 +85,8 @@ Public Class Myriad4RemoteConnection
     End Property
 
     Public Sub Connect(silentMode As Boolean)
+        _Connection.StopConnection()
+        _Connection = NewLink()
         _Connection.StartConnectionAsync(ConnectionAddress, ConnectionPort, silentMode)
     End Sub
 
@@ -155,7 +163,7 @@ Public Class Myriad4RemoteConnection
             Dim holdsItem = Not String.IsNullOrEmpty(reference)
             player.ExtSchedulerReference = If(holdsItem, reference, Nothing)
             player.State.MediaItem = If(holdsItem, New MediaItem With {.Title = element.@title}, Nothing)
-            player.State.IsPlaying = holdsItem AndAlso CBool(element.Attribute("playing"))
+            player.State.IsPlaying = holdsItem AndAlso element.@playing = "true"
         Next
 
         If countChanged Then

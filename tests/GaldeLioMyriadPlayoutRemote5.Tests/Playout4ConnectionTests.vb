@@ -23,10 +23,11 @@ Public Class Playout4ConnectionTests
         Dim port = FreePort()
         Dim server As New Playout4Server(port, file)
         server.Start()
+        Dim connection As New Playout4Connection(New Settings("localhost") With {
+            .MyriadPlayoutMode = Settings.MyriadPlayoutModeEnum.NetworkSE, .SplitId = port - 6950})
+        Dim logUpdates = 0
+        AddHandler connection.RemoteConnection.LogItemsUpdated, Sub(sender, e) Threading.Interlocked.Increment(logUpdates)
         Try
-            Dim connection As New Playout4Connection(New Settings("localhost") With {
-                .MyriadPlayoutMode = Settings.MyriadPlayoutModeEnum.NetworkSE, .SplitId = port - 6950})
-
             connection.StartConnectionAsync(True).Wait()
             WaitUntil(Function() connection.RemoteConnection.LogItems IsNot Nothing AndAlso connection.MediaPlayers.Players.Count = 2)
 
@@ -45,9 +46,12 @@ Public Class Playout4ConnectionTests
             Assert.Equal(ConnectionStateEnum.Disconnected, connection.ConnectionState)
             Assert.False(connection.IsConnected)
 
+            Dim updatesBefore = logUpdates
             connection.ToggleConnectCommand.Execute()
-            WaitUntil(Function() connection.IsConnected)
+            WaitUntil(Function() connection.IsConnected AndAlso logUpdates > updatesBefore)
         Finally
+            ' Closed first: a link that loses its server tries again at once, without end.
+            connection.CloseCommand.Execute()
             server.Stop()
             IO.File.Delete(file)
         End Try
