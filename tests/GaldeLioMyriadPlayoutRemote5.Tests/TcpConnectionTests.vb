@@ -43,16 +43,22 @@ Public Class TcpConnectionTests
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port = DirectCast(listener.LocalEndpoint, IPEndPoint).Port
+        ' The listener keeps the link open until the send has returned: a close that comes first
+        ' would end the sender's wait before its MessageSent.
+        Dim sent As New ManualResetEventSlim(False)
         Dim received = Task.Run(Function()
                                     Using client = listener.AcceptTcpClient()
                                         Dim buffer(99) As Byte
                                         Dim count = client.GetStream().Read(buffer, 0, buffer.Length)
+                                        sent.Wait(TimeSpan.FromSeconds(10))
                                         Return Encoding.Default.GetString(buffer, 0, count)
                                     End Using
                                 End Function)
 
         Dim sender As New TCPConnectionMessageSender(DebugMode.Off)
-        Assert.True(sender.SendMessage("localhost", port, "PING", TimeSpan.FromSeconds(10), True))
+        Dim result = sender.SendMessage("localhost", port, "PING", TimeSpan.FromSeconds(10), True)
+        sent.Set()
+        Assert.True(result)
         Assert.Equal("PING" & vbNullChar, received.Result)
         listener.Stop()
     End Sub
