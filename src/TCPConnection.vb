@@ -302,8 +302,9 @@ Public Class TCPConnection
             Exit Do
          End If
 
-         ' Case is ignored, so an XML closing tag matches whatever case the server uses.
-         Dim pos As Integer = _NetworkBuffer.IndexOf(terminator, StringComparison.InvariantCultureIgnoreCase)
+         ' Case is ignored, so an XML closing tag matches whatever case the server uses. The
+         ' comparison is ordinal, so the null character terminator is matched and not ignored.
+         Dim pos As Integer = _NetworkBuffer.IndexOf(terminator, StringComparison.OrdinalIgnoreCase)
          If pos < 0 Then Exit Do 'no terminator found? we have not completed a line still
 
 
@@ -326,9 +327,9 @@ Public Class TCPConnection
             command = message.Substring(0, commandpos).ToUpper
 
             ' The command is compared upper-cased. The server information is the text after the
-            ' first space.
+            ' first space, and empty when nothing follows the command.
             If command = "+CONNECTED" Then
-               ServerInformation = message.Substring(commandpos + 1)
+               ServerInformation = Mid(message, commandpos + 2)
                RaiseEvent ServerInformationRecieved(Me, Nothing)
             End If
             RaiseEvent MessageReceived(Me, New MessageEventArgs(message))
@@ -388,13 +389,15 @@ Public Class TCPConnection
 
       'Connecting
       _CancelationTokenSource = New CancellationTokenSource()
+      ' This lifetime keeps its own token, so a later start that replaces the source cannot revive it.
+      Dim ct As CancellationToken = _CancelationTokenSource.Token
 
       ' A successful connect runs the network loop until it ends, then connects again. A zero-byte
       ' read or a socket error therefore leads to a reconnect unless StopConnection cancelled the
       ' token. A failed DoConnectAsync ends the whole lifetime.
       Do
 
-         Dim result As Boolean = Await DoConnectAsync(_CancelationTokenSource.Token, silentMode)
+         Dim result As Boolean = Await DoConnectAsync(ct, silentMode)
          If Not result Then
             BRDebug.ExitMethod2(DebugMode, "Failed to connect, Result:False")
             Exit Sub
@@ -402,11 +405,11 @@ Public Class TCPConnection
          wasConnectedOnce = True
 
          'Begin Network Loop
-         Await DoNetworkLoopAsync(_CancelationTokenSource.Token)
-      Loop Until _CancelationTokenSource.IsCancellationRequested
+         Await DoNetworkLoopAsync(ct)
+      Loop Until ct.IsCancellationRequested
 
-      ' Closes here only if cancellation left the connection open.
-      If _Status >= StatusEnum.Connected Then
+      ' Closes here only if cancellation left the connection open, and only this lifetime's.
+      If _Status >= StatusEnum.Connected AndAlso ct.Equals(_CancelationTokenSource.Token) Then
          CloseNetConnection()
       End If
 
@@ -492,19 +495,19 @@ Public Class TCPConnection
 
       If _TcpClient IsNot Nothing Then
          Dim tcpclient As TcpClient = _TcpClient
-         ' Shutdown and Dispose run only for a connected client. Either way the field is cleared
-         ' below.
+         ' Shutdown runs only for a connected client. Either way the client is disposed and the
+         ' field is cleared below.
          If tcpclient.Connected Then
             Try
                tcpclient.Client.Shutdown(SocketShutdown.Both)
                tcpclient.Client.Close()
             Catch ex As Exception
             End Try
-            Try
-               tcpclient.Dispose()
-            Catch ex As Exception
-            End Try
          End If
+         Try
+            tcpclient.Dispose()
+         Catch ex As Exception
+         End Try
          ' Clears the field only if it still refers to the client just closed.
          If tcpclient Is _TcpClient Then
             _TcpClient = Nothing

@@ -65,8 +65,9 @@ Public Class TCPConnectionMessageSender
     If Not IsInRange(ipPort, 1, 65535) Then Return False
     _Message = message
     _SilentMode = silentMode
-    ' Clear any signal left from an earlier call, so this wait only ends on events from the new
-    ' connection.
+    ' Clear any signal and result left from an earlier call, so this wait only ends on events
+    ' from the new connection and only its send counts.
+    _SendResult = False
     _SendMessageCompleted.Reset()
 
     ' Start connection

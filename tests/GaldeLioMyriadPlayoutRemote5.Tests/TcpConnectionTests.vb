@@ -26,16 +26,16 @@ Public Class TcpConnectionTests
             Send(stream, "hello wor")
             Assert.Empty(messages)
             Send(stream, "ld" & vbNullChar & "second" & vbNullChar & "third" & vbNullChar)
-            Send(stream, "-dropped" & vbNullChar & "+CONNECTED Studio A" & vbNullChar)
+            Send(stream, "-dropped" & vbNullChar & "+CONNECTED" & vbNullChar & "+CONNECTED Studio A" & vbNullChar)
             Send(stream, "LOG,<lo")
             Send(stream, "g>a" & vbNullChar & "b</log>" & vbNullChar)
-            WaitUntil(Function() messages.Count = 5)
+            WaitUntil(Function() messages.Count = 6)
             Assert.Equal("Studio A", connection.ServerInformation)
         End Using
         connection.StopConnection()
         listener.Stop()
 
-        Assert.Equal({"hello world", "second", "third", "+CONNECTED Studio A", "LOG,<log>a" & vbNullChar & "b</log>"}, messages)
+        Assert.Equal({"hello world", "second", "third", "+CONNECTED", "+CONNECTED Studio A", "LOG,<log>a" & vbNullChar & "b</log>"}, messages)
     End Sub
 
     <Fact>
@@ -61,6 +61,9 @@ Public Class TcpConnectionTests
         Assert.True(result)
         Assert.Equal("PING" & vbNullChar, received.Result)
         listener.Stop()
+        ' A later send that finds no listener fails, whatever the earlier one did. It runs off the
+        ' test's synchronization context, on which the refused connect's retries hang the run.
+        Assert.False(Task.Run(Function() sender.SendMessage("localhost", FreePort(), "PING", TimeSpan.FromSeconds(1), True)).Result)
     End Sub
 
     <Fact>
