@@ -503,11 +503,11 @@ Public Class TCPConnection
                tcpclient.Client.Close()
             Catch ex As Exception
             End Try
+            Try
+               tcpclient.Dispose()
+            Catch ex As Exception
+            End Try
          End If
-         Try
-            tcpclient.Dispose()
-         Catch ex As Exception
-         End Try
          ' Clears the field only if it still refers to the client just closed.
          If tcpclient Is _TcpClient Then
             _TcpClient = Nothing

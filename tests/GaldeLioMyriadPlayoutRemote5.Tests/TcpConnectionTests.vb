@@ -60,10 +60,9 @@ Public Class TcpConnectionTests
         sent.Set()
         Assert.True(result)
         Assert.Equal("PING" & vbNullChar, received.Result)
+        ' A later send that times out before its message goes fails, whatever the earlier one did.
+        Assert.False(sender.SendMessage("localhost", port, "PING", TimeSpan.Zero, True))
         listener.Stop()
-        ' A later send that finds no listener fails, whatever the earlier one did. It runs off the
-        ' test's synchronization context, on which the refused connect's retries hang the run.
-        Assert.False(Task.Run(Function() sender.SendMessage("localhost", FreePort(), "PING", TimeSpan.FromSeconds(1), True)).Result)
     End Sub
 
     <Fact>
