@@ -333,8 +333,8 @@ Namespace Connection
 
                     ' ClientConnectionType is set again here for every mode, so the value chosen
                     ' in the constructor only lasts until a connection starts. Engine modes also
-                    ' pass EngineReference. RES mode passes credentials and StationIdViaRes.
-                    ' Multi-station modes pass StationId.
+                    ' pass EngineReference. RES mode passes the user name, the password's MD5 hash
+                    ' and StationIdViaRes. Multi-station modes pass StationId.
                     Select Case Settings.MyriadPlayoutMode
 
                         Case Connection.Settings.MyriadPlayoutModeEnum.SingleStation
@@ -351,7 +351,7 @@ Namespace Connection
                         Case Connection.Settings.MyriadPlayoutModeEnum.Playout5ViaRES
                             cnx.ClientConnectionType = PlayoutManagerClient.ClientConnectionTypeEnum.playoutViaRes
                             cnx.AuthenticationUsername = Settings.Username
-                            cnx.AuthenticationPasswordMd5 = Settings.PasswordPlain
+                            cnx.AuthenticationPasswordMd5 = String.Concat(Security.Cryptography.MD5.Create().ComputeHash(Text.Encoding.UTF8.GetBytes(If(Settings.PasswordPlain, ""))).Select(Function(b) b.ToString("x2")))
                             If Await cnx.ConnectAsync(computerAddress, Settings.StationIdViaRes, silentMode) = ConnectResultEnum.success Then
                             End If
 

@@ -49,7 +49,7 @@ Public Class Playout5ConnectionTests
         Assert.Equal(engine, client.EngineReference)
         Assert.Equal(stationId, client.StationId)
         Assert.Equal(user, client.AuthenticationUsername)
-        Assert.Equal(If(user Is Nothing, Nothing, "s3cret!"), client.AuthenticationPasswordMd5)
+        Assert.Equal(If(user Is Nothing, Nothing, "ca6c5d8960b5f761e1676d26b282889c"), client.AuthenticationPasswordMd5)
         Assert.Equal(playoutMode = Mode.Playout5ViaRES, client.ConnectingViaRESProxy)
     End Sub
 
