@@ -408,10 +408,13 @@ Public MustInherit Class RemoteConnectionBase
         Return ConnectionState = ConnectionStateEnum.Disconnected
     End Function
 
-    Friend Sub StartConnection()
-        ' The returned task is not awaited, so the command returns at once while connecting
-        ' carries on.
-        StartConnectionAsync(False)
+    Friend Async Sub StartConnection()
+        ' The command returns at once while connecting carries on. A failure is reported.
+        Try
+            Await StartConnectionAsync(False)
+        Catch ex As Exception
+            ReportError("starting the connection", ex, False)
+        End Try
     End Sub
 
     Friend Async Function StartConnectionAsync(silentMode As Boolean) As Task(Of Boolean)
@@ -433,19 +436,21 @@ Public MustInherit Class RemoteConnectionBase
             If AudioMonitor IsNot Nothing Then
                 ' The monitor starts 500 ms after the connection work begins, and both run in
                 ' parallel. The field is read after the delay, so whichever monitor is assigned at
-                ' that moment is started.
+                ' that moment is started, and none when a close has cleared it.
                 tasks.Add(Task.Run(Async Function()
                                        Await Task.Delay(500)
-                                       Return Await _AudioMonitor.StartupAsync()
+                                       Dim monitor = _AudioMonitor
+                                       Return monitor IsNot Nothing AndAlso Await monitor.StartupAsync()
                                    End Function))
             End If
         End If
 
-        tasks.Add(DoStartConnectionWorkAsync(silentMode))
+        Dim connectionWork As Task(Of Boolean) = DoStartConnectionWorkAsync(silentMode)
+        tasks.Add(connectionWork)
         ' ConnectionStarted fires only after both the monitor startup and the connection work have
-        ' finished. The result of DoStartConnectionWorkAsync is not used, and this function always
-        ' returns True.
+        ' finished, and only when the connection work succeeded.
         Await Task.WhenAll(tasks)
+        If Not connectionWork.Result Then Return False
 
         RaiseEvent ConnectionStarted(Me, New EventArgs)
         Return True
