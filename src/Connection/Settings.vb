@@ -68,6 +68,7 @@ Public Class Settings
                 _MyriadPlayoutMode = value
                 NotifyPropertyChanged("MyriadPlayoutMode")
                 NotifyPropertyChanged("DisplayId")
+                NotifyPropertyChanged("ShowSummary")
             End If
         End Set
     End Property
@@ -144,6 +145,7 @@ Public Class Settings
             If Not _IsSplitStation.Equals(value) Then
                 _IsSplitStation = value
                 NotifyPropertyChanged("IsSplitStation")
+                NotifyPropertyChanged("DisplayId")
             End If
         End Set
     End Property
@@ -186,6 +188,7 @@ Public Class Settings
             If _Username Is Nothing OrElse Not _Username.Equals(value) Then
                 _Username = value
                 NotifyPropertyChanged("Username")
+                NotifyPropertyChanged("DisplayId")
             End If
         End Set
     End Property
