@@ -78,9 +78,10 @@ Public Class ConnectionView
 
     Private Sub SetPlayoutClient(value As RemoteConnectionBase)
         ' Re-assigning the same connection is ignored, so controls and the audio monitor view
-        ' model are not rebuilt needlessly.
+        ' model are not rebuilt needlessly. Clearing it only lets the old connection go.
         If Me._RemoteConnection Is Nothing OrElse Not Me._RemoteConnection.Equals(value) Then
             Me._RemoteConnection = value
+            If value Is Nothing Then Return
 
             ' A throwaway user only carries player preferences for the mini players and smart
             ' info. Waveforms are always off, and volume display follows the connection's

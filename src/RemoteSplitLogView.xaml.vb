@@ -166,8 +166,8 @@ Public Class RemoteSplitLogView
                     Else
                         Select Case e.NotificationType
                             Case ISplitManager.NotificationTypeEnum.AdvertBreakCreated, ISplitManager.NotificationTypeEnum.AdvertBreakUpdated
-                                Dim pps = Connection?.MediaEngineRemote?.RemoteMediaPlayers?.Players.Values.Where(Function(p) p.LogReference.Equals(e.Reference)).Select(Function(p) p)
-                                Dim pp As MediaPlayerBase = pps.FirstOrDefault()
+                                Dim pps = Connection?.MediaEngineRemote?.RemoteMediaPlayers?.Players?.Values.Where(Function(p) p.LogReference.Equals(e.Reference)).Select(Function(p) p)
+                                Dim pp As MediaPlayerBase = pps?.FirstOrDefault()
                                 If pp IsNot Nothing Then nb.MediaPlayer = pp
                                 ' The full reload rebuilds all view models, so the player set just
                                 ' above only lasts until the reload replaces it.
@@ -180,7 +180,7 @@ Public Class RemoteSplitLogView
 
             End Select
         Catch ex As Exception
-
+            ReportError("handling a split break notification", ex, True)
         End Try
     End Sub
 
@@ -193,7 +193,7 @@ Public Class RemoteSplitLogView
                 Await Dispatcher.InvokeAsync(AddressOf SetLogViewItemsInvoked)
             End If
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 
@@ -207,9 +207,9 @@ Public Class RemoteSplitLogView
 
     Private Async Function ReadUpdateDisplayAsync() As Task
         DebugMode.Normal.EnterMethod2("")
-        ' A refresh that starts while another is still running waits for it to finish first, so
-        ' reads started here do not overlap an earlier one.
-        If _DisplayTask IsNot Nothing AndAlso Not _DisplayTask.IsCompleted Then Await _DisplayTask
+        ' A refresh that starts while another is still running waits until none is running, so
+        ' reads started here do not overlap an earlier one, even when several refreshes wait.
+        Do While _DisplayTask IsNot Nothing AndAlso Not _DisplayTask.IsCompleted : Await _DisplayTask : Loop
         _DisplayTask = ReadSplitBreakItemsAsync()
         Await _DisplayTask
         DebugMode.Normal.ExitMethod2("")

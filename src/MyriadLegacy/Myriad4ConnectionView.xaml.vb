@@ -187,7 +187,8 @@ Public Class Myriad4ConnectionView
                 If sender.LogItems Is Nothing Then
                     LogViewModel = Nothing
                 Else
-                    If ThisLogView Is Nothing Then ThisLogView = New MyriadPlayoutCore5.LogViewItems()
+                    ' An update that waited behind the one that created the view takes that view.
+                    If ThisLogView Is Nothing Then ThisLogView = If(_LogViewModel, New MyriadPlayoutCore5.LogViewItems())
 
                     QaeItemCount = sender.LogItems.Count
 
@@ -258,6 +259,7 @@ Public Class Myriad4ConnectionView
                     If LogViewModel Is Nothing Then LogViewModel = ThisLogView
                 End If
             Catch ex As Exception
+                ReportError("updating the log view", ex, True)
             End Try
         Finally
             _UpdateInProgress.Release()
