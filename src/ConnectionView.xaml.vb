@@ -78,7 +78,7 @@ Public Class ConnectionView
 
     Private Sub SetPlayoutClient(value As RemoteConnectionBase)
         ' Re-assigning the same connection is ignored, so controls and the audio monitor view
-        ' model are not rebuilt needlessly. Clearing it only lets the old connection go.
+        ' model are not rebuilt needlessly. A cleared connection is only stored.
         If Me._RemoteConnection Is Nothing OrElse Not Me._RemoteConnection.Equals(value) Then
             Me._RemoteConnection = value
             If value Is Nothing Then Return
