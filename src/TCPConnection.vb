@@ -495,8 +495,8 @@ Public Class TCPConnection
 
       If _TcpClient IsNot Nothing Then
          Dim tcpclient As TcpClient = _TcpClient
-         ' Shutdown runs only for a connected client. Either way the client is disposed and the
-         ' field is cleared below.
+         ' Shutdown and Dispose run only for a connected client. Either way the field is cleared
+         ' below.
          If tcpclient.Connected Then
             Try
                tcpclient.Client.Shutdown(SocketShutdown.Both)
