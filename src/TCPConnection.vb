@@ -389,7 +389,8 @@ Public Class TCPConnection
 
       'Connecting
       _CancelationTokenSource = New CancellationTokenSource()
-      ' This lifetime keeps its own token, so a later start that replaces the source cannot revive it.
+      ' This lifetime keeps its own token, so a later start that replaces the source cannot
+      ' revive it.
       Dim ct As CancellationToken = _CancelationTokenSource.Token
 
       ' A successful connect runs the network loop until it ends, then connects again. A zero-byte
