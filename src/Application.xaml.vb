@@ -261,8 +261,9 @@ Public Class Application
         'App Centre SparkleLib
         Dim updateFeedUrlAppCentre As String = "https://api.appcenter.ms/v0.1/public/sparkle/apps/" & MYRIADPLAYOUTREMOTE_APPCENTER_APPID
 
+        ' Strict: an update is installed only when its signature checks out.
         Try
-            SparkleHandler = New Sparkle(updateFeedUrlAppCentre, updateLogo, SecurityMode.UseIfPossible) With {
+            SparkleHandler = New Sparkle(updateFeedUrlAppCentre, updateLogo, SecurityMode.Strict) With {
                 .Configuration = New SparkleBRRegistryConfiguration(Nothing)
             }
         Catch ex As Exception

@@ -5,7 +5,7 @@ Imports System.Drawing
 
 Namespace Global.NetSparkle.Enums
     Public Enum SecurityMode
-        UseIfPossible
+        Strict
     End Enum
 End Namespace
 
