@@ -405,10 +405,10 @@ Namespace Connection
 
         ''' <summary>
         ''' The flag is flipped before branching, so each branch applies the new state. When
-        ''' PlayerVolumes is unavailable nothing changes, not even the flag.
+        ''' PlayerVolumes or MediaPlayers is unavailable nothing changes, not even the flag.
         ''' </summary>
         Protected Overrides Async Sub ToggleDucking()
-            If PlayoutClientConnection?.MyriadDatabaseSettings?.PlayerVolumes IsNot Nothing Then '#134
+            If PlayoutClientConnection?.MyriadDatabaseSettings?.PlayerVolumes IsNot Nothing AndAlso MediaPlayers IsNot Nothing Then '#134
                 IsDuckingActive = Not IsDuckingActive
                 ' The loop walks the collection captured here. MediaPlayers can be reassigned on
                 ' reconnect during the awaits below.
