@@ -496,8 +496,9 @@ Public Class TCPConnection
 
       If _TcpClient IsNot Nothing Then
          Dim tcpclient As TcpClient = _TcpClient
-         ' Shutdown and Dispose run only for a connected client. Either way the field is cleared
-         ' below.
+         ' Shutdown and Dispose run for a connected client, and Dispose alone for one whose
+         ' connect failed. One whose connect a stop left pending is not disposed, so that connect
+         ' ends quietly. Either way the field is cleared below.
          If tcpclient.Connected Then
             Try
                tcpclient.Client.Shutdown(SocketShutdown.Both)
@@ -508,6 +509,8 @@ Public Class TCPConnection
                tcpclient.Dispose()
             Catch ex As Exception
             End Try
+         ElseIf Not _CancelationTokenSource.IsCancellationRequested Then
+            tcpclient.Dispose()
          End If
          ' Clears the field only if it still refers to the client just closed.
          If tcpclient Is _TcpClient Then
