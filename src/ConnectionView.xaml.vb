@@ -185,13 +185,12 @@ Public Class ConnectionView
     End Sub
 
     Private Sub ConnectionView_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Dim mode As DebugMode = DebugMode.Normal
-        ___BRDebug.EnterMethod2(mode, "", "ConnectionView_Loaded", "D:\Developer\Repos\MyriadPlayout5\Tools\MyriadPlayoutRemote5\Connections\ConnectionView.xaml.vb", 220)
+        ___BRDebug.EnterMethod2(DebugMode.Normal, "")
         ' WPF formats bound dates and numbers with its own default language unless told otherwise,
         ' so the view adopts the current thread culture.
         Me.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         ClockControl.StartTile()
-        ___BRDebug.ExitMethod2(DebugMode.Normal, "", "ConnectionView_Loaded", "D:\Developer\Repos\MyriadPlayout5\Tools\MyriadPlayoutRemote5\Connections\ConnectionView.xaml.vb", 244)
+        ___BRDebug.ExitMethod2(DebugMode.Normal, "")
     End Sub
 
     ''' <summary>

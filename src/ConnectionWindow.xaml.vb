@@ -18,10 +18,10 @@ Partial Public Class ConnectionWindow
   ''' culture instead.
   ''' </summary>
   Private Sub ConnectionWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-    ___BRDebug.EnterMethod2(DebugMode.Normal, "", "ConnectionWindow_Loaded", "D:\Developer\Repos\MyriadPlayout5\Tools\MyriadPlayoutRemote5\Connections\ConnectionWindow.xaml.vb", 16)
+    ___BRDebug.EnterMethod2(DebugMode.Normal, "")
     ' This helps to force the language of the localization resource
     Language = Markup.XmlLanguage.GetLanguage(Thread.CurrentThread.CurrentCulture.Name)
-    ___BRDebug.ExitMethod2(DebugMode.Normal, "", "ConnectionWindow_Loaded", "D:\Developer\Repos\MyriadPlayout5\Tools\MyriadPlayoutRemote5\Connections\ConnectionWindow.xaml.vb", 22)
+    ___BRDebug.ExitMethod2(DebugMode.Normal, "")
   End Sub
 
   Private _RemoteConnection As Connection.RemoteConnectionBase
