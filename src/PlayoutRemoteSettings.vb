@@ -56,10 +56,10 @@ Public Class PlayoutRemoteSettings
         _SettingsFileName = IO.Path.Combine(localFileLocation, "PlayoutRemoteSettings.xml")
 
         If File.Exists(_SettingsFileName) Then
-            Dim xml1 As XDocument
+            Dim xml As XDocument
             Try
                 Using fs = IO.File.Open(_SettingsFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete)
-                    xml1 = XDocument.Load(fs)
+                    xml = XDocument.Load(fs)
                 End Using
             Catch ex As Exception
                 ___BRDebug.ReportError($"reading the settings from {_SettingsFileName}", ex, silentMode)
@@ -68,14 +68,14 @@ Public Class PlayoutRemoteSettings
 
             End Try
 
-            If xml1 IsNot Nothing Then
+            If xml IsNot Nothing Then
 
-                Dim elStartup = xml1.Root.Elements("startup").FirstOrDefault
+                Dim elStartup = xml.Root.Elements("startup").FirstOrDefault
                 If elStartup IsNot Nothing Then
                     SingleConnectionMode = ReadSettingFromXml(elStartup, "singleConnectionMode", True)
                 End If
 
-                Dim elLayout = xml1.Root.Elements("layout").FirstOrDefault
+                Dim elLayout = xml.Root.Elements("layout").FirstOrDefault
                 If elLayout IsNot Nothing Then
                     NumberRows = ReadSettingFromXml(elLayout, "numberRows", 1)
                     NumberColumns = ReadSettingFromXml(elLayout, "numberColumns", 1)
@@ -83,7 +83,7 @@ Public Class PlayoutRemoteSettings
 
                 Connections.Clear()
 
-                Dim elConnections = xml1.Root.Elements("connections").Elements("connection").ToList
+                Dim elConnections = xml.Root.Elements("connections").Elements("connection").ToList
                 If elConnections IsNot Nothing Then
                     For Each elConnection In elConnections
                         Dim c As New Settings
@@ -161,23 +161,23 @@ Public Class PlayoutRemoteSettings
             Return False
         End If
 
-        Dim xml2 As XDocument = Nothing
+        Dim xml As XDocument = Nothing
         If File.Exists(_SettingsFileName) Then
             Try
                 Using fs = IO.File.Open(_SettingsFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete)
-                    xml2 = XDocument.Load(fs)
+                    xml = XDocument.Load(fs)
                 End Using
             Catch ex As Exception
 
             End Try
         End If
-        If xml2 Is Nothing Then
-            xml2 = New XDocument
-            xml2.Add(New XElement("playoutRemoteSettings", ""))
+        If xml Is Nothing Then
+            xml = New XDocument
+            xml.Add(New XElement("playoutRemoteSettings", ""))
         End If
 
 
-        Dim elSettings = xml2.Root
+        Dim elSettings = xml.Root
 
         With elSettings.GetOrCreateElement("startup")
             .RemoveAll()
@@ -197,28 +197,28 @@ Public Class PlayoutRemoteSettings
         For Each connectionElement In (From c As Settings In Connections
                                 Select New XElement("connection",
                                                         {
-                                                            CStr(c.ComputerAddress).ToXElement("address"),
+                                                            c.ComputerAddress.ToXElement("address"),
                                                             c.MyriadPlayoutMode.ToXElement("mode"),
-                                                            CInt(c.StationId).ToXElement("stationId"),
-                                                            CBool(c.IsSplitStation).ToXElement("isSplitStation"),
-                                                            CInt(c.StationIdViaRes).ToXElement("stationIdViaRes"),
-                                                            CStr(c.PlayoutEngineReference).ToXElement("playoutEngineReference"),
-                                                            CInt(c.SplitId).ToXElement("splitId"),
-                                                            CStr(c.Username).ToXElement("username"),
-                                                            CBool(c.RememberPassword).ToXElement("rememberPassword"),
-                                                            CStr(c.RememberedPassword).ToXElement("password"),
-                                                            CBool(c.UseCaptionOverride).ToXElement("useCaptionOverride"),
-                                                            CStr(c.CaptionOverride).ToXElement("captionOverride"),
-                                                            CBool(c.ShowMediaPlayers).ToXElement("showMediaPlayers"),
-                                                            CBool(c.ShowMediaPlayerVolume).ToXElement("showMediaPlayerVolume"),
-                                                            CBool(c.ShowLargeMediaPlayerVolume).ToXElement("showLargeMediaPlayerVolume"),
-                                                            CBool(c.ShowDashboard).ToXElement("showDashboard"),
-                                                            CBool(c.ShowClock).ToXElement("showClock"),
-                                                            CBool(c.ShowLog).ToXElement("showLog"),
-                                                            CBool(c.ShowSmartInfo).ToXElement("showSmartInfo"),
-                                                            CBool(c.ShowFavourites).ToXElement("showFavourites"),
-                                                            CBool(c.ShowVuMeters).ToXElement("showVuMeters"),
-                                                            CBool(c.VuMetersEnabled).ToXElement("vuMetersEnabled"),
+                                                            c.StationId.ToXElement("stationId"),
+                                                            c.IsSplitStation.ToXElement("isSplitStation"),
+                                                            c.StationIdViaRes.ToXElement("stationIdViaRes"),
+                                                            c.PlayoutEngineReference.ToXElement("playoutEngineReference"),
+                                                            c.SplitId.ToXElement("splitId"),
+                                                            c.Username.ToXElement("username"),
+                                                            c.RememberPassword.ToXElement("rememberPassword"),
+                                                            c.RememberedPassword.ToXElement("password"),
+                                                            c.UseCaptionOverride.ToXElement("useCaptionOverride"),
+                                                            c.CaptionOverride.ToXElement("captionOverride"),
+                                                            c.ShowMediaPlayers.ToXElement("showMediaPlayers"),
+                                                            c.ShowMediaPlayerVolume.ToXElement("showMediaPlayerVolume"),
+                                                            c.ShowLargeMediaPlayerVolume.ToXElement("showLargeMediaPlayerVolume"),
+                                                            c.ShowDashboard.ToXElement("showDashboard"),
+                                                            c.ShowClock.ToXElement("showClock"),
+                                                            c.ShowLog.ToXElement("showLog"),
+                                                            c.ShowSmartInfo.ToXElement("showSmartInfo"),
+                                                            c.ShowFavourites.ToXElement("showFavourites"),
+                                                            c.ShowVuMeters.ToXElement("showVuMeters"),
+                                                            c.VuMetersEnabled.ToXElement("vuMetersEnabled"),
                                                          New XElement("vuMeters", c.AudioMonitorSettings.GetXml(False))
                                                          }
                                                         )
