@@ -91,8 +91,8 @@ Namespace Connection
             Select Case params.CallbackType
                 Case IPlayoutManagerCallback.QaeCallbackParams.CallbackTypeEnum.modeChanged
                     ' The two flags are exclusive. Any other mode clears both.
-                    IsQaeAutoFadeMode = If(params.QaeMode = DbCoreShared.QaeModeEnum.autofade, True, False)
-                    IsQaeLiveMode = If(params.QaeMode = DbCoreShared.QaeModeEnum.live, True, False)
+                    IsQaeAutoFadeMode = (params.QaeMode = DbCoreShared.QaeModeEnum.autofade)
+                    IsQaeLiveMode = (params.QaeMode = DbCoreShared.QaeModeEnum.live)
 
             End Select
         End Sub
@@ -198,11 +198,9 @@ Namespace Connection
             Me.Settings = newSettings
             If Me.Settings IsNot Nothing Then
 
-                Dim currentSettings As Settings = Me.Settings
-
                 ' Multi-station modes need nothing here. Their connection type is set when
                 ' connecting.
-                Select Case currentSettings.MyriadPlayoutMode
+                Select Case Me.Settings.MyriadPlayoutMode
                     Case Connection.Settings.MyriadPlayoutModeEnum.SingleStation, Connection.Settings.MyriadPlayoutModeEnum.SingleStationEngine
                         _PlayoutClientConnection.ClientConnectionType = PlayoutManagerClient.ClientConnectionTypeEnum.singleStation
 
@@ -211,18 +209,15 @@ Namespace Connection
 
                 End Select
 
-                Dim message As String = $"Playout5Connection to '{currentSettings.ComputerAddress}', {currentSettings.MyriadPlayoutMode} {currentSettings.DisplayId}"
-                ___BRDebug.Append(message, DebugMode.Normal, DebugIndent.None)
+                ___BRDebug.Append($"Playout5Connection to '{Me.Settings.ComputerAddress}', {Me.Settings.MyriadPlayoutMode} {Me.Settings.DisplayId}", DebugMode.Normal, DebugIndent.None)
 
-                Me.ShowMediaPlayers = currentSettings.ShowMediaPlayers
-                Me.ShowDashboard = currentSettings.ShowDashboard
-                Me.ShowClock = currentSettings.ShowClock
-                Me.ShowLog = currentSettings.ShowLog
-                Me.ShowSmartInfo = currentSettings.ShowSmartInfo
-                Me.ShowFavourites = currentSettings.ShowFavourites
-                Me.ShowVuMeters = currentSettings.ShowVuMeters
-
-                currentSettings = Nothing
+                Me.ShowMediaPlayers = Me.Settings.ShowMediaPlayers
+                Me.ShowDashboard = Me.Settings.ShowDashboard
+                Me.ShowClock = Me.Settings.ShowClock
+                Me.ShowLog = Me.Settings.ShowLog
+                Me.ShowSmartInfo = Me.Settings.ShowSmartInfo
+                Me.ShowFavourites = Me.Settings.ShowFavourites
+                Me.ShowVuMeters = Me.Settings.ShowVuMeters
 
             End If
         End Sub
@@ -302,7 +297,6 @@ Namespace Connection
                             Await player.RemoveVolumeChangeAsync(MediaPlayerState.VolumeChangeReasonEnum.ducked)
                             Await player.RemoveVolumeChangeAsync(MediaPlayerState.VolumeChangeReasonEnum.unducked)
                             player.CurrentVolume = PlayoutClientConnection.MyriadDatabaseSettings.PlayerVolumes.DuckedVolume '#867
-                            player = Nothing
                         Catch ex As Exception
                             'do nothing
                         End Try
@@ -420,31 +414,28 @@ Namespace Connection
                     Dim duckingVolume As Single = PlayoutClientConnection.MyriadDatabaseSettings.PlayerVolumes.DuckedVolume '#867
 
                     For Each player As MediaPlayerBase In mediaPlayersCopy.Players.Values
-                        Dim mediaPlayer = player
                         ' Players that are fading out to close are left alone, so their fade is
                         ' not overridden by a duck ramp.
-                        If Not mediaPlayer.IsFadeOutClosing Then
+                        If Not player.IsFadeOutClosing Then
 
                             '#827
-                            Await mediaPlayer.RemoveVolumeChangeAsync(MediaPlayerState.VolumeChangeReasonEnum.ducked) '#827
+                            Await player.RemoveVolumeChangeAsync(MediaPlayerState.VolumeChangeReasonEnum.ducked) '#827
                             ' Both kinds of pending change are removed first, so a player carries
                             ' at most one duck or unduck segment. Without this, toggling quickly
                             ' would stack opposing ramps.
-                            Await mediaPlayer.RemoveVolumeChangeAsync(MediaPlayerState.VolumeChangeReasonEnum.unducked) '#827
-                            If Not mediaPlayer.State.IsPlaying Then
-                                mediaPlayer.CurrentVolume = duckingVolume '#863
+                            Await player.RemoveVolumeChangeAsync(MediaPlayerState.VolumeChangeReasonEnum.unducked) '#827
+                            If Not player.State.IsPlaying Then
+                                player.CurrentVolume = duckingVolume '#863
                             Else
                                 ' The ramp starts at the current play position and runs for
                                 ' VolumeNudgeDuration, from whatever volume the player has now. A
                                 ' half-finished unduck therefore continues smoothly downward
                                 ' instead of jumping.
                                 Dim segment As New VolumeChange(MediaPlayerState.VolumeChangeReasonEnum.ducked, player.State.PlayedTimeActual, VolumeNudgeDuration, player.CurrentVolume, duckingVolume) '#827
-                                Await mediaPlayer.AddOrUpdateVolumeChangeAsync(segment) '#827
+                                Await player.AddOrUpdateVolumeChangeAsync(segment) '#827
                             End If
 
                         End If
-
-                        mediaPlayer = Nothing
 
                     Next player
 
@@ -456,28 +447,23 @@ Namespace Connection
                     ' This mirrors the ducking loop, but the target is GeneralVolume and the
                     ' segments are tagged as unducked.
                     For Each player As MediaPlayerBase In mediaPlayersCopy.Players.Values
-                        Dim mediaPlayer = player
-                        If Not mediaPlayer.IsFadeOutClosing Then
+                        If Not player.IsFadeOutClosing Then
 
                             '#827
-                            Await mediaPlayer.RemoveVolumeChangeAsync(MediaPlayerState.VolumeChangeReasonEnum.ducked) '#827
-                            Await mediaPlayer.RemoveVolumeChangeAsync(MediaPlayerState.VolumeChangeReasonEnum.unducked) '#827
-                            If Not mediaPlayer.State.IsPlaying Then
-                                mediaPlayer.CurrentVolume = originalVolume '#863
+                            Await player.RemoveVolumeChangeAsync(MediaPlayerState.VolumeChangeReasonEnum.ducked) '#827
+                            Await player.RemoveVolumeChangeAsync(MediaPlayerState.VolumeChangeReasonEnum.unducked) '#827
+                            If Not player.State.IsPlaying Then
+                                player.CurrentVolume = originalVolume '#863
                             Else
                                 Dim segment As New VolumeChange(MediaPlayerState.VolumeChangeReasonEnum.unducked, player.State.PlayedTimeActual, VolumeNudgeDuration, player.CurrentVolume, originalVolume) '#827
-                                Await mediaPlayer.AddOrUpdateVolumeChangeAsync(segment) '#827
+                                Await player.AddOrUpdateVolumeChangeAsync(segment) '#827
                             End If
 
                         End If
 
-                        mediaPlayer = Nothing
-
                     Next player
 
                 End If
-
-                mediaPlayersCopy = Nothing
 
             End If
 
