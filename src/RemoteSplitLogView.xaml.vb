@@ -108,17 +108,17 @@ Public Class RemoteSplitLogView
         Dim advertBreakViewModels = _AdvertBreaks.Select(Function(b) New AdvertBreakViewModel(b, _Connection?.MyriadStationSettings?.SplitAdvertBackColor)).ToList
 
         If Connection?.MediaEngineRemote?.RemoteMediaPlayers?.Players?.Values IsNot Nothing Then
-            For Each player In advertBreakViewModels
-                Dim pl = Connection?.MediaEngineRemote?.RemoteMediaPlayers?.Players?.Values.
+            For Each breakViewModel In advertBreakViewModels
+                Dim matchingPlayers = Connection?.MediaEngineRemote?.RemoteMediaPlayers?.Players?.Values.
                         Where(Function(p)
                                   ' Players with a log reference of zero or less are never linked,
                                   ' even if a break's parent reference is also zero.
-                                  Return p.LogReference > 0 AndAlso p.LogReference.Equals(player.AdvertBreak.ParentLogReference)
-                              End Function).Select(Function(p) p)
+                                  Return p.LogReference > 0 AndAlso p.LogReference.Equals(breakViewModel.AdvertBreak.ParentLogReference)
+                              End Function)
                 ' When several players share the same log reference, the first one found is
                 ' linked.
-                Dim pp1 As MediaPlayerBase = pl.FirstOrDefault
-                If pp1 IsNot Nothing Then player.MediaPlayer = pp1
+                Dim matchingPlayer As MediaPlayerBase = matchingPlayers.FirstOrDefault
+                If matchingPlayer IsNot Nothing Then breakViewModel.MediaPlayer = matchingPlayer
             Next
         End If
 
@@ -158,22 +158,21 @@ Public Class RemoteSplitLogView
                     ' Breaks are matched to the notification only by their UTC reference time.
                     Dim advertBreak = VisibleBreaks.ToList().Where(Function(b) b.AdvertBreak.ReferenceDateTimeUtc.Equals(e.BreakDateUtc)).FirstOrDefault()
 
-                    Dim nb = advertBreak
                     ' A notification for a break that is not shown only triggers a reload when the
                     ' break was created; other types are ignored.
-                    If nb Is Nothing Then
+                    If advertBreak Is Nothing Then
                         If e.NotificationType = ISplitManager.NotificationTypeEnum.AdvertBreakCreated Then Await ReadUpdateDisplayAsync()
                     Else
                         Select Case e.NotificationType
                             Case ISplitManager.NotificationTypeEnum.AdvertBreakCreated, ISplitManager.NotificationTypeEnum.AdvertBreakUpdated
-                                Dim pps = Connection?.MediaEngineRemote?.RemoteMediaPlayers?.Players?.Values.Where(Function(p) p.LogReference.Equals(e.Reference)).Select(Function(p) p)
-                                Dim pp As MediaPlayerBase = pps?.FirstOrDefault()
-                                If pp IsNot Nothing Then nb.MediaPlayer = pp
+                                Dim matchingPlayers = Connection?.MediaEngineRemote?.RemoteMediaPlayers?.Players?.Values.Where(Function(p) p.LogReference.Equals(e.Reference))
+                                Dim matchingPlayer As MediaPlayerBase = matchingPlayers?.FirstOrDefault()
+                                If matchingPlayer IsNot Nothing Then advertBreak.MediaPlayer = matchingPlayer
                                 ' The full reload rebuilds all view models, so the player set just
                                 ' above only lasts until the reload replaces it.
                                 Await ReadUpdateDisplayAsync()
                             Case ISplitManager.NotificationTypeEnum.AdvertBreakDeleted, ISplitManager.NotificationTypeEnum.AdvertBreakDeletedWithInvalidStatus, ISplitManager.NotificationTypeEnum.SplitBreakRemoved
-                                nb.MediaPlayer = Nothing
+                                advertBreak.MediaPlayer = Nothing
                                 Await ReadUpdateDisplayAsync()
                         End Select
                     End If
