@@ -357,9 +357,6 @@ Public Class TCPConnection
    ''' <remarks>This will run its own lifetime, checking if it needs to reconnect, etc</remarks>
    Public Async Sub StartConnectionAsync(ByVal computerAddress As String, ByVal computerPort As Integer, ByVal silentMode As Boolean)
       BRDebug.EnterMethod2(DebugMode, $"computerAddress:{computerAddress},computerPort:{computerPort}")
-      Dim logvalues As New Dictionary(Of String, String)
-      logvalues.Add("computerAddress", computerAddress)
-      logvalues.Add("computerPort", computerPort.ToInvariantString())
 
       ' An empty address or port 0 returns without raising any event.
       If computerAddress = "" Or computerPort = 0 Then
@@ -464,10 +461,6 @@ Public Class TCPConnection
 
    Public Sub StopConnection()
       BRDebug.EnterMethod2(DebugMode.Normal, "")
-
-      'Log The Disconnecting
-      Dim logvalues As New Dictionary(Of String, String)
-      logvalues.Add("status", _Status.ToInvariantString)
 
       RaiseEvent Disconnecting(Me, Nothing)
 
@@ -655,7 +648,7 @@ Public Class TCPConnection
             ' The listed codes are only logged. Others are reported as errors. Either way the
             ' connection is closed and False is returned.
             Select Case ex.NativeErrorCode
-               Case 10053, 10054, 10060, 10061, 11001, 11002, 11004 ' Connection Timed Out, Failed...
+               Case SocketError.ConnectionAborted, SocketError.ConnectionReset, SocketError.TimedOut, SocketError.ConnectionRefused, SocketError.HostNotFound, SocketError.TryAgain, SocketError.NoData ' Connection Timed Out, Failed...
                Case Else
                   BRDebug.ReportError(Nothing, String.Format("while a TCP Socket was connected to '{0}:{1}' (Error {2})", _RemoteComputerAddress, _RemoteComputerPort, ex.NativeErrorCode), ex, True, False)
             End Select
@@ -719,7 +712,7 @@ Public Class TCPConnection
             Select Case ex.NativeErrorCode
                ' The listed codes retry at once with no delay and no attempt limit. Only
                ' cancellation, another status or a different error ends the loop.
-               Case 10053, 10054, 10060, 10061, 11001, 11002, 11004 ' Connection refused/error
+               Case SocketError.ConnectionAborted, SocketError.ConnectionReset, SocketError.TimedOut, SocketError.ConnectionRefused, SocketError.HostNotFound, SocketError.TryAgain, SocketError.NoData ' Connection refused/error
                   Continue While  'go around again
                Case Else
                   BRDebug.Append("Failed to connect (socketException) " + ex.NativeErrorCode.ToString(), DebugMode.Normal, DebugIndent.None)
