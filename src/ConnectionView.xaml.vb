@@ -95,8 +95,7 @@ Public Class ConnectionView
             ' Set the current user to ensure media player preferences are correct.
             MediaPlayersControl.CurrentUser = tmpUser
 
-            Dim tileProperties As MyriadDatabaseCore5.PreferencesBase = New MyriadPlayoutCore5.SmartInfoTilePreferences
-            SmartInfoControl.TilePreferences = tileProperties
+            SmartInfoControl.TilePreferences = New MyriadPlayoutCore5.SmartInfoTilePreferences
             SmartInfoControl.CurrentUser = tmpUser
 
             FavouritesControl.TilePreferences = Me.RemoteConnection.FavouritesTilePreferences
@@ -137,8 +136,7 @@ Public Class ConnectionView
                     End With
                 End If
             ElseIf TypeOf value Is Playout4Connection Then
-                Dim pc = TryCast(value, Playout4Connection)
-                Me.Myriad4RemoteViewControl.Playout4Connection = pc
+                Me.Myriad4RemoteViewControl.Playout4Connection = TryCast(value, Playout4Connection)
             End If
 
             ' The meters get a fresh view model for the new connection's monitor, or none when it
