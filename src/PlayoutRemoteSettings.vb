@@ -32,8 +32,7 @@ Public Class PlayoutRemoteSettings
     End Sub
 
     Public Function LoadProfile(requestedProfileName As String, silentMode As Boolean) As Boolean
-        Dim note = $"ProfileName:{requestedProfileName}"
-        ___BRDebug.EnterMethod(note)
+        ___BRDebug.EnterMethod($"ProfileName:{requestedProfileName}")
 
         If String.IsNullOrEmpty(requestedProfileName) OrElse requestedProfileName = "" Then
             requestedProfileName = "Profile1"
@@ -43,8 +42,7 @@ Public Class PlayoutRemoteSettings
         Dim localFileLocation = MediaEngCoreShared.GetMyriadLocalFilesDirectory(requestedProfileName)
         Try
             If Not System.IO.Directory.Exists(localFileLocation) Then
-                note = "Creating " & localFileLocation
-                ___BRDebug.Append(note, DebugMode.Normal, DebugIndent.None)
+                ___BRDebug.Append("Creating " & localFileLocation, DebugMode.Normal, DebugIndent.None)
                 System.IO.Directory.CreateDirectory(localFileLocation)
             End If
         Catch ex As Exception
@@ -140,8 +138,7 @@ Public Class PlayoutRemoteSettings
                     Connections.Add(New Settings("localhost"))
                 End If
 
-                note = "result:" & True.ToString
-                ___BRDebug.ExitMethod(note)
+                ___BRDebug.ExitMethod("result:" & True.ToString)
                 Return True
             End If
         End If
@@ -150,8 +147,7 @@ Public Class PlayoutRemoteSettings
             Connections.Add(New Settings("localhost"))
         End If
 
-        note = "no settings found"
-        ___BRDebug.ExitMethod(note)
+        ___BRDebug.ExitMethod("no settings found")
         Return False
     End Function
 
