@@ -60,9 +60,15 @@ Public Class TcpConnectionTests
         sent.Set()
         Assert.True(result)
         Assert.Equal("PING" & vbNullChar, received.Result)
-        ' A later send that times out before its message goes fails, whatever the earlier one did.
-        Assert.False(sender.SendMessage("localhost", port, "PING", TimeSpan.Zero, True))
         listener.Stop()
+        ' A later send that finds no listener fails, whatever the earlier one did. It runs on a thread
+        ' of its own: xUnit waits for what a send starts on the test's synchronization context, and
+        ' the refused connect's retries can outlast the test. (Task.Run may run it on this thread.)
+        Dim secondResult = True
+        Dim secondSend As New Thread(Sub() secondResult = sender.SendMessage("localhost", port, "PING", TimeSpan.FromSeconds(1), True))
+        secondSend.Start()
+        secondSend.Join()
+        Assert.False(secondResult)
     End Sub
 
     <Fact>
